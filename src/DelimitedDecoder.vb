@@ -72,7 +72,7 @@ Public Class DelimitedDecoder
                 Case vbCr                  ' end record
                     ' A separator just before the line end adds a final empty cell, so "a,b,"
                     ' gives three cells.
-                    If data(i - 1) = Me.separatorChar Then
+                    If i > 0 AndAlso data(i - 1) = Me.separatorChar Then
                         record.Add("")
                     End If
                     previousOK = False
@@ -124,7 +124,8 @@ Public Class DelimitedDecoder
             i += 1
         End While
 
-        If previousOK Then
+        ' A last record with no line end is kept too.
+        If previousOK Or record.Count > 0 Then
             If maxColumns < record.Count Then
                 maxColumns = record.Count
             End If
@@ -155,6 +156,9 @@ Public Class DelimitedDecoder
         End If
 
         If delim < 0 Then               ' no separator left, the cell ends the record
+            If endOfRecordMarker < 0 Then   ' or ends the data
+                endOfRecordMarker = data.Length
+            End If
             cell = data.Substring(startIndex, endOfRecordMarker - startIndex)
             delim = endOfRecordMarker
         Else
@@ -181,15 +185,15 @@ Public Class DelimitedDecoder
             ' data string. Otherwise it is the end of the data item.
             quote = data.IndexOf("""", startIndex)
             ' For an unterminated quote, or a quote as the last character, the cell takes the rest
-            ' of the data. index is then placed so the caller's next step lands on the final
-            ' carriage return of CRLF-ended data, which still ends the record.
+            ' of the data. For an unterminated quote, index is then placed so the caller's next
+            ' step lands on the final carriage return of CRLF-ended data, which still ends the record.
             If quote < 0 Or quote >= data.Length - 1 Then
                 If quote < 0 Then
-                    cell = data.Substring(startIndex)
+                    cell &= data.Substring(startIndex)
+                    quote = data.Length - vbNewLine.Length - 1
                 Else
-                    cell = data.Substring(startIndex, data.Length - 1 - startIndex)
+                    cell &= data.Substring(startIndex, data.Length - 1 - startIndex)
                 End If
-                quote = data.Length - vbNewLine.Length - 1
                 detected = True
             ElseIf data(quote + 1) = """" Then
                 ' Keeps the first quote of the pair and skips the second.

@@ -30,6 +30,11 @@ Public Class RuleTests
         Assert.Equal(New Object() {"a", "b,""c""", "", "d"}, DirectCast(records(0), ArrayList).ToArray())
         Assert.Equal(New Object() {"", "x", ""}, DirectCast(records(1), ArrayList).ToArray())
         Assert.Equal(4, maxColumns)
+        ' The last record is kept when it has no line end, unquoted or quoted.
+        records = New DelimitedDecoder(","c).decode("a" & vbNewLine & "b,c", -1, maxColumns)
+        Assert.Equal(New Object() {"b", "c"}, DirectCast(records(1), ArrayList).ToArray())
+        records = New DelimitedDecoder(","c).decode("a" & vbNewLine & "b,""c""""d""", -1, maxColumns)
+        Assert.Equal(New Object() {"b", "c""d"}, DirectCast(records(1), ArrayList).ToArray())
     End Sub
 
 End Class
