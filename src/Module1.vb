@@ -21,7 +21,7 @@ Module Module1
         Dim applicationnameParam As String
         Dim directoryParam As String
 
-        Dim args As String = Command().ToString()
+        Dim args As String = Command()
 
         If Trim(args).Length < 1 Then
             DisplayUsage()
@@ -52,11 +52,11 @@ Module Module1
     ''' -server). Renaming a member changes the command-line syntax.
     ''' </summary>
     Public Enum OptionTags
-        SERVER              ' 0
+        SERVER
         WINDOWSAUTHENTICATION
-        USERNAME            ' 2
-        PASSWORD            ' 3
-        DATABASE            ' 4
+        USERNAME
+        PASSWORD
+        DATABASE
         TABLE
         APPLICATION
         DIRECTORY
