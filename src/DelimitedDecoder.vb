@@ -10,8 +10,8 @@ Imports System.Text
 Public Class DelimitedDecoder
 
     Public Const SEPARATOR_COMMA As Char = ","c
-    Public Const SEPARATOR_TAB As Char = Chr(&H9)
-    Public Const SEPARATOR_SPACE As Char = ChrW(&H20)
+    Public Const SEPARATOR_TAB As Char = ControlChars.Tab
+    Public Const SEPARATOR_SPACE As Char = " "c
 
     Private separatorChar As Char
 
