@@ -83,17 +83,17 @@ Public Class DelimitedDecoder
 
                     If record.Count > 0 Then
                         Dim j As Integer = 0
-                        ' Despite its name, allEmpty is True when some cell is nonempty. Records
-                        ' whose cells are all empty are dropped but still count toward size.
-                        Dim allEmpty As Boolean = False
+                        ' Records whose cells are all empty are dropped but still count toward
+                        ' size.
+                        Dim hasData As Boolean = False
                         For j = 0 To record.Count - 1
                             If record(j).length > 0 Then
-                                allEmpty = True
+                                hasData = True
                                 Exit For
                             End If
                         Next
 
-                        If allEmpty Then
+                        If hasData Then
                             records.Add(record)
                         End If
                         record = New ArrayList
