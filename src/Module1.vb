@@ -28,8 +28,8 @@ Module Module1
             Return
         End If
 
-        ' The decoder ends a record only at a carriage return, so the line needs a trailing
-        ' newline for its tokens to be returned.
+        ' The decoder ends a record at a carriage return, so the line is given a trailing
+        ' newline.
         If Not Trim(args).EndsWith(vbNewLine) Then
             args &= vbNewLine
         End If
