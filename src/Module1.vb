@@ -64,7 +64,7 @@ Module Module1
     ''' <summary>
     ''' Space-separated so that each command-line word becomes one cell.
     ''' </summary>
-    Private decoder As DelimitedDecoder = New DelimitedDecoder(" "c)
+    Private decoder As DelimitedDecoder = New DelimitedDecoder(DelimitedDecoder.SEPARATOR_SPACE)
 
     Public Sub DisplayUsage()
         System.Console.WriteLine("Usage: SQL Server Authentication:" & vbNewLine & _
