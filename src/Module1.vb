@@ -36,7 +36,7 @@ Module Module1
 
         ' Size 1 decodes only the first record, and element 0 is that record's token list. Quoted
         ' values keep their spaces, so -directory "C:\My App" stays one token.
-        Dim params As ArrayList = DirectCast(decoder.decode(args & vbNewLine, 1, 1)(0), ArrayList)
+        Dim params As ArrayList = decoder.decode(args & vbNewLine, 1, 1)(0)
 
         If Not ParseParameters(params, databaseServerParam, isWindowsAuthentication, userNameParam, passwordParam, databaseParam, tablenameParam, applicationnameParam, directoryParam) Then
             DisplayUsage()
